@@ -146,6 +146,8 @@ Partial Public Class NS_OPPrescriptions
 
 
                 If SavePrescription() = True Then
+                    dtFreqTimes.Clear()
+                    dtMultipleFreq.Clear()
                     LoadOPPrescriptions()
                 End If
             End If
@@ -406,7 +408,7 @@ Partial Public Class NS_OPPrescriptions
                             End If
                         End If
 
-                        If Not dtMultipleFreq Is Nothing AndAlso dtMultipleFreq.Rows.Count > 0 Then
+                        If Not dtMultipleFreq Is Nothing AndAlso dtMultipleFreq.Select("ItemCode='" + objPrescMedList.MedicineCode + "' ").Count > 0 Then
                             objPrescMedList.MultiDosageMark = "Y"
                             objPrescMedList.MultiDosageQty = objPrescMedList.TotalQty
                             objPrescMedList.Frequency = 0
