@@ -7,12 +7,12 @@ Namespace Cylaza.Sysatro.CAS.Core
         Public Function LoadOPPrescriptions(ByVal strPtNo As String, ByVal strDoCode As String) As DataTable
             Return DataHelper.GetTable("SELECT p.opn_key, p.VisitDate, l.ItemSlno, l.ItemCode, l.ExternalMedicine, l.GenericCode, l.GenericName, l.MedicineName, " &
                                        "l.Strength, l.UOMCode, l.Dosage, COALESCE(CAST(l.FrequencyCode AS TEXT), '') AS FrequencyCode, l.FrequencyCode AS FMCode, " &
-                                       "COALESCE(f.FM_DESC, (SELECT group_concat(m.FM_DESC, ', ') FROM OPMultiDosage d JOIN Frequency m ON m.FM_CODE = d.MutiDosage " &
-                                       "WHERE d.ItemSlno = l.ItemSlno AND d.Cancelled = 'N'), '') AS Frequency, " &
-                                       "CASE WHEN EXISTS (SELECT 1 FROM OPMultiDosage d WHERE d.ItemSlno = l.ItemSlno AND d.Cancelled = 'N') THEN 'true' ELSE 'false' END AS MultipleFreq, " &
+                                       "COALESCE(f.FM_DESC, md.Frequencies, '') AS Frequency, CASE WHEN md.ItemSlno IS NULL THEN 'false' ELSE 'true' END AS MultipleFreq, " &
                                        "l.RouteCode, l.Route, l.Period, l.PeriodType, l.TotalQty, l.Mrp, l.Remarks, l.RemarkCode, l.CatagoryAlias, l.Time, l.Status, " &
                                        "CASE WHEN EXISTS (SELECT 1 FROM IPPrescription i WHERE i.ItemSlno = l.ItemSlno) THEN 'true' ELSE 'false' END AS Saved " &
                                        "FROM OPPrescriptionLine l JOIN OPPrescription p ON p.opn_key = l.opn_key LEFT JOIN Frequency f ON f.FM_CODE = l.FrequencyCode " &
+                                       "LEFT JOIN (SELECT d.ItemSlno, group_concat(m.FM_DESC, ', ') AS Frequencies FROM OPMultiDosage d LEFT JOIN Frequency m ON m.FM_CODE = d.MutiDosage " &
+                                       "WHERE d.Cancelled = 'N' GROUP BY d.ItemSlno) md ON md.ItemSlno = l.ItemSlno " &
                                        "WHERE p.opn_key = (SELECT opn_key FROM OPPrescription WHERE PtNo = @p0 AND DoCode = @p1 ORDER BY VisitDate DESC, opn_key DESC LIMIT 1) " &
                                        "ORDER BY l.ItemSlno", strPtNo, strDoCode)
         End Function
