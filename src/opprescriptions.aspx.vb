@@ -8,8 +8,8 @@ Partial Public Class NS_OPPrescriptions
     Inherits System.Web.UI.Page
 
     Dim objGenFun As New GenFunction
-    Shared dtFreqTimes As New DataTable
-    Shared dtMultipleFreq As New DataTable
+    Dim dtFreqTimes As New DataTable
+    Dim dtMultipleFreq As New DataTable
 
     Protected Sub Page_Load(sender As Object, e As System.EventArgs) Handles Me.Load
         If IsPostBack = False Then
@@ -43,8 +43,13 @@ Partial Public Class NS_OPPrescriptions
                 dtMultipleFreq.Columns.Add("ExtMedCode")
                 dtMultipleFreq.Columns.Add("FMCode", System.Type.GetType("System.String"))
             End If
+            ViewState("dtFreqTimes") = dtFreqTimes
+            ViewState("dtMultipleFreq") = dtMultipleFreq
 
             LoadOPPrescriptions()
+        Else
+            dtFreqTimes = ViewState("dtFreqTimes")
+            dtMultipleFreq = ViewState("dtMultipleFreq")
         End If
 
     End Sub
@@ -197,10 +202,10 @@ Partial Public Class NS_OPPrescriptions
                         drFreqTime = dtFreqTimes.NewRow() ' create the row of the datatable
                         If IsMultiFreq Then
                             If dtFreqTimes.Rows.Count > 0 Then
-                                If NS_OPPrescriptions.dtFreqTimes.Select("ItemCode='" & ItemCode & "' and FreqCode='" & dtFrequencies.Rows(0).Item("FM_CODE") & "' ").Count = 0 Then
+                                If Me.dtFreqTimes.Select("ItemCode='" & ItemCode & "' and FreqCode='" & dtFrequencies.Rows(0).Item("FM_CODE") & "' ").Count = 0 Then
                                     drFreqTime("FreqId") = 1
                                 Else
-                                    Dim freqID As Integer = (NS_OPPrescriptions.dtFreqTimes.Select("ItemCode='" & ItemCode & "' and FreqCode='" & dtFrequencies.Rows(0).Item("FM_CODE") & "'")).Count + 1
+                                    Dim freqID As Integer = (Me.dtFreqTimes.Select("ItemCode='" & ItemCode & "' and FreqCode='" & dtFrequencies.Rows(0).Item("FM_CODE") & "'")).Count + 1
                                     drFreqTime("FreqId") = freqID
                                 End If
                             Else

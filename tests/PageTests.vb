@@ -93,6 +93,8 @@ INSERT INTO OPMultiDosage (ItemSlno, MutiDosage, Period, PeriodType) VALUES (4, 
     <Fact>
     Sub SavingWritesTheTickedMedicinesIntoTheIPPrescription()
         Open("Pt_No=P1&DoCode=D1&IpNo=IP1")
+        Dim otherUser As New PageTests
+        otherUser.Open("Pt_No=P2&DoCode=D1&IpNo=IP2")
         Save(0, 3)
         Assert.Contains("ShowSuccess();", page)
         Assert.Equal(2, Regex.Matches(page, "Saved in IP prescription").Count)
