@@ -274,7 +274,7 @@ Partial Public Class NS_OPPrescriptions
         If dtFreqdt IsNot Nothing Then
             If dtFreqdt.Rows.Count > 0 Then
 
-                drRows = dtFreqTimes.Select("ItemCode='" & dtFreqdt.Rows(0).Item("ItemCode") & "' and FreqId='" & dtFreqdt.Rows(0).Item("FreqId") & "' and FreqCode='" & dtFreqdt.Rows(0).Item("FreqCode") & "'")
+                drRows = dtFreqTimes.Select("ItemCode='" & dtFreqdt.Rows(0).Item("ItemCode") & "' and FreqCode='" & dtFreqdt.Rows(0).Item("FreqCode") & "'")
                 If Not drRows Is Nothing Then
 
                     If drRows.Count() > 0 Then
@@ -379,7 +379,7 @@ Partial Public Class NS_OPPrescriptions
                         Else
                             objGenFunc.ConvertToDate(Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture()), objPrescMedList.PrescDate, "dd/MM/yyyy hh:mm:ss tt")
                         End If
-                        Dim strItemCode As String = DirectCast(.Items(rowcount).FindControl("hidMedicineName"), HtmlInputHidden).Value
+                        Dim strItemCode As String = DirectCast(.Items(rowcount).FindControl("hidItemCode"), HtmlInputHidden).Value
                         objPrescMedList.IsSchedGeneration = "Y"
                         objPrescMedList.IsMedReqToPharmacy = "N"
                         objPrescMedList.OnceOnly = "N"
@@ -393,7 +393,7 @@ Partial Public Class NS_OPPrescriptions
 
                         If Not dtFreqTimes Is Nothing AndAlso dtFreqTimes.Rows.Count > 0 And objPrescMedList.Removed = False And objPrescMedList.Edited = False Then
                             Dim drFreq() As DataRow
-                            drFreq = dtFreqTimes.Select("ItemCode='" + objPrescMedList.MedicineCode + "'", "")
+                            drFreq = dtFreqTimes.Select("ItemCode='" + strItemCode + "'", "")
                             If drFreq.Count > 0 Then
                                 Dim l As Integer = 0
 
@@ -413,14 +413,14 @@ Partial Public Class NS_OPPrescriptions
                             End If
                         End If
 
-                        If Not dtMultipleFreq Is Nothing AndAlso dtMultipleFreq.Select("ItemCode='" + objPrescMedList.MedicineCode + "' ").Count > 0 Then
+                        If Not dtMultipleFreq Is Nothing AndAlso dtMultipleFreq.Select("ItemCode='" + strItemCode + "' ").Count > 0 Then
                             objPrescMedList.MultiDosageMark = "Y"
                             objPrescMedList.MultiDosageQty = objPrescMedList.TotalQty
                             objPrescMedList.Frequency = 0
                             objPrescMedList.FrequencyDesc = ""
                             Dim drMultiDosage() As DataRow
-                            If objPrescMedList.MedicineCode <> "" Then
-                                drMultiDosage = dtMultipleFreq.Select("ItemCode='" + objPrescMedList.MedicineCode + "' ")
+                            If strItemCode <> "" Then
+                                drMultiDosage = dtMultipleFreq.Select("ItemCode='" + strItemCode + "' ")
                             End If
 
                             Dim strMultidosage As String

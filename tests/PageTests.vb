@@ -14,7 +14,7 @@ Public Class PageTests
 
     ' Frequencies: 1 BD and 2 OD have times, 3 SOS and 4 HS have none.
     ' P1: BD, OD, SOS and a medicine on BD and OD. P2: HS, SOS and a medicine on BD and HS. P3: nothing.
-    ' P4: a medicine whose time can't be read. P5: one BD medicine.
+    ' P4: a medicine whose time can't be read. P5: a BD medicine on two lines and an external medicine on BD and OD.
     Const Rows As String = "
 INSERT INTO Frequency VALUES (1, 'BD'), (2, 'OD'), (3, 'SOS'), (4, 'HS');
 INSERT INTO FrequencyTime VALUES (1, 'Night', '08:00 PM'), (1, 'Morning', '08:00 AM'), (2, 'Morning', '09:00 AM');
@@ -22,8 +22,9 @@ INSERT INTO OPPrescription VALUES (1, 'P1', 'D1', '2026-12-01'), (2, 'P2', 'D1',
 INSERT INTO OPPrescriptionLine (ItemSlno, opn_key, ItemCode, MedicineName, FrequencyCode, Time) VALUES
     (1, 1, 'M1', 'Dolo', 1, '08:00 AM'), (2, 1, 'M2', 'Pan', 2, '09:00 AM'), (3, 1, 'M3', 'Brufen', 3, '08:00 AM'), (4, 1, 'M4', 'Actrapid', NULL, '08:00 AM'),
     (5, 2, 'M5', 'Zolpidem', 4, '10:00 PM'), (6, 2, 'M3', 'Brufen', 3, '08:00 AM'), (7, 2, 'M4', 'Actrapid', NULL, '08:00 AM'),
-    (8, 4, 'M1', 'Dolo', 1, 'soon'), (9, 5, 'M1', 'Dolo', 1, '08:00 AM');
-INSERT INTO OPMultiDosage (ItemSlno, MutiDosage, Period, PeriodType) VALUES (4, 1, 3, 'D'), (4, 2, 2, 'D'), (7, 1, 3, 'D'), (7, 4, 2, 'D');"
+    (8, 4, 'M1', 'Dolo', 1, 'soon'), (9, 5, 'M1', 'Dolo', 1, '08:00 AM'), (10, 5, 'M1', 'Dolo', 1, '08:00 PM');
+INSERT INTO OPPrescriptionLine (ItemSlno, opn_key, ItemCode, ExternalMedicine, MedicineName, Time) VALUES (11, 5, '501', 'Y', 'Ayurvedic', '08:00 AM');
+INSERT INTO OPMultiDosage (ItemSlno, MutiDosage, Period, PeriodType) VALUES (4, 1, 3, 'D'), (4, 2, 2, 'D'), (7, 1, 3, 'D'), (7, 4, 2, 'D'), (11, 1, 3, 'D'), (11, 2, 2, 'D');"
 
     ReadOnly client As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer})
     Dim url As String
@@ -107,10 +108,11 @@ INSERT INTO OPMultiDosage (ItemSlno, MutiDosage, Period, PeriodType) VALUES (4, 
     <Fact>
     Sub SavingASavedMedicineAgainReplacesItsRows()
         Open("Pt_No=P5&DoCode=D1&IpNo=IP5")
-        Save(0)
-        Save(0)
-        Assert.Equal(1L, Sql("SELECT count(*) FROM IPPrescription WHERE ItemSlno = 9"))
+        Save(0, 2)
+        Save(0, 2)
+        Assert.Equal("9,11", Sql("SELECT group_concat(ItemSlno) FROM IPPrescription WHERE PatientNo = 'P5'"))
         Assert.Equal(2L, Sql("SELECT count(*) FROM IPFrequency f JOIN IPPrescription p USING (IPLineSlno) WHERE p.ItemSlno = 9"))
+        Assert.Equal("501 1 3 501,501 2 2 501", Sql("SELECT group_concat(m.ItemCode || ' ' || DosageCode || ' ' || OMNDays || ' ' || ExternalMedCode) FROM IPMultiDosage m JOIN IPPrescription p USING (IPLineSlno) WHERE p.ItemSlno = 11"))
     End Sub
 
     <Fact>
