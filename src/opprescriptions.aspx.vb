@@ -166,7 +166,7 @@ Partial Public Class NS_OPPrescriptions
 
         ScriptManager.RegisterClientScriptBlock(CType(Me, Page), [GetType](), DateTime.Now.ToString("yyyyMMddHHmmss") & Rnd(1500), Script, True)
     End Sub
-    Public Function GetFrequencyTimes(ByVal ItemCode As String, ByVal FreqCode As String, ByVal Frequency As String, Optional ByVal IsMultiFreq As Boolean = False) As Boolean
+    Public Function GetFrequencyTimes(ByVal ItemCode As String, ByVal FreqCode As Object, ByVal Frequency As String, Optional ByVal IsMultiFreq As Boolean = False) As Boolean
 
         Dim ObjMedicineBLL As New MedicineBLL 'Define BLL class object
         Dim dtFrequencies As New DataTable
@@ -482,7 +482,7 @@ Partial Public Class NS_OPPrescriptions
                 If Saved = True Then
                     RunScript("ShowSuccess();", True)
                 End If
-                Return True
+                Return Saved
             Else
                 RunScript("ShowError('Warning','No Medicines selected')", True)
                 Return False
