@@ -395,15 +395,13 @@ Partial Public Class NS_OPPrescriptions
                             Dim drFreq() As DataRow
                             drFreq = dtFreqTimes.Select("ItemCode='" + strItemCode + "'", "")
                             If drFreq.Count > 0 Then
-                                Dim l As Integer = 0
 
-                                For Each i As DataRow In (drFreq)
+                                For Each dr As DataRow In drFreq
                                     objFreqDto = New Frequency
-                                    objFreqDto.ItemCode = drFreq(l).Item(2).ToString()
-                                    objFreqDto.FreqId = drFreq(l).Item(0).ToString()
-                                    objFreqDto.FreqTime = drFreq(l).Item(1).ToString()
-                                    objFreqDto.FMCode = drFreq(l).Item("FreqCode").ToString()
-                                    l = l + 1
+                                    objFreqDto.ItemCode = dr.Item("ItemCode").ToString()
+                                    objFreqDto.FreqId = dr.Item("FreqId").ToString()
+                                    objFreqDto.FreqTime = dr.Item("FreqTime").ToString()
+                                    objFreqDto.FMCode = dr.Item("FreqCode").ToString()
                                     objPrescMedList.lstFreqList.Add(objFreqDto)
 
                                 Next
