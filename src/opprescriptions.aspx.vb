@@ -205,8 +205,7 @@ Partial Public Class NS_OPPrescriptions
                                 If Me.dtFreqTimes.Select("ItemCode='" & ItemCode & "' and FreqCode='" & dtFrequencies.Rows(0).Item("FM_CODE") & "' ").Count = 0 Then
                                     drFreqTime("FreqId") = 1
                                 Else
-                                    Dim freqID As Integer = (Me.dtFreqTimes.Select("ItemCode='" & ItemCode & "' and FreqCode='" & dtFrequencies.Rows(0).Item("FM_CODE") & "'")).Count + 1
-                                    drFreqTime("FreqId") = freqID
+                                    drFreqTime("FreqId") = Me.dtFreqTimes.Select("ItemCode='" & ItemCode & "' and FreqCode='" & dtFrequencies.Rows(0).Item("FM_CODE") & "'").Count + 1
                                 End If
                             Else
                                 drFreqTime("FreqId") = 1
@@ -310,7 +309,6 @@ Partial Public Class NS_OPPrescriptions
         Dim objPrescriptionDto As New IPPrescriptionDto 'Define DTO class object
         Dim objPrescBLL As New IPPrescriptionBLL 'Define BLL class object
         Dim objFreqDto As Frequency
-        Dim blnFrequency As Boolean = False
         Dim objGenFunc As New GenFunction()
         Try
             With rptItemSelection
@@ -356,9 +354,6 @@ Partial Public Class NS_OPPrescriptions
                         objPrescMedList.Status = CInt(IIf(DirectCast(.Items(rowcount).FindControl("hidStatus"), HtmlInputHidden).Value = "", 0, DirectCast(.Items(rowcount).FindControl("hidStatus"), HtmlInputHidden).Value))
                         objPrescMedList.ScheduleTime = CDate(DirectCast(.Items(rowcount).FindControl("hidTime"), HtmlInputHidden).Value)
                         objPrescMedList.VSCCatagory = DirectCast(.Items(rowcount).FindControl("hidCatagoryAlias"), HtmlInputHidden).Value
-
-
-                        Dim blnIsPrescSaved As String = DirectCast(.Items(rowcount).FindControl("hidSaved"), HtmlInputHidden).Value
 
 
                         If DirectCast(.Items(rowcount).FindControl("hidSaved"), HtmlInputHidden).Value = "true" Then
@@ -421,8 +416,6 @@ Partial Public Class NS_OPPrescriptions
                                 drMultiDosage = dtMultipleFreq.Select("ItemCode='" + strItemCode + "' ")
                             End If
 
-                            Dim strMultidosage As String
-                            strMultidosage = ""
                             If drMultiDosage.Count > 0 Then
                                 Dim strMultiFred As String = "'"
 
