@@ -164,7 +164,7 @@ Partial Public Class NS_OPPrescriptions
         If addScriptTag Then Script = "$(document).ready(function() {   " & Script & "});"
 
 
-        ScriptManager.RegisterClientScriptBlock(CType(Me, Page), [GetType](), DateTime.Now.ToString("yyyyMMddHHmmss") & Rnd(1500), Script, True)
+        ScriptManager.RegisterClientScriptBlock(Me, [GetType](), DateTime.Now.ToString("yyyyMMddHHmmss") & Rnd(1500), Script, True)
     End Sub
     Public Function GetFrequencyTimes(ByVal ItemCode As String, ByVal FreqCode As Object, ByVal Frequency As String, Optional ByVal IsMultiFreq As Boolean = False) As Boolean
 
@@ -236,7 +236,7 @@ Partial Public Class NS_OPPrescriptions
                         InserttoDatatable()
                         Return True
                     Else
-                        If Frequency & String.Empty <> "" And Frequency.ToString().Contains("SOS") Then
+                        If Frequency & String.Empty <> "" And Frequency.Contains("SOS") Then
 
                             drFreqTime = dtFreqTimes.NewRow()
                             drFreqTime("FreqId") = intCount 'Increment value
@@ -372,7 +372,7 @@ Partial Public Class NS_OPPrescriptions
                             objGenFunc.ConvertToDate(strPrescDate, objPrescMedList.PrescDate, "dd/MM/yyyy hh:mm:ss tt")
 
                         Else
-                            objGenFunc.ConvertToDate(Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture()), objPrescMedList.PrescDate, "dd/MM/yyyy hh:mm:ss tt")
+                            objGenFunc.ConvertToDate(Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture), objPrescMedList.PrescDate, "dd/MM/yyyy hh:mm:ss tt")
                         End If
                         Dim strItemCode As String = DirectCast(.Items(rowcount).FindControl("hidItemCode"), HtmlInputHidden).Value
                         objPrescMedList.IsSchedGeneration = "Y"
@@ -384,7 +384,7 @@ Partial Public Class NS_OPPrescriptions
                         objConsultDto.PatientNo = Request("pt_no") 'Save Hidden Patient ID
 
 
-                        objGenFunc.ConvertToDate(Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture()), objConsultDto.VisitDate, "dd/MM/yyyy hh:mm:ss tt")
+                        objGenFunc.ConvertToDate(Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture), objConsultDto.VisitDate, "dd/MM/yyyy hh:mm:ss tt")
 
                         If Not dtFreqTimes Is Nothing AndAlso dtFreqTimes.Rows.Count > 0 And objPrescMedList.Removed = False And objPrescMedList.Edited = False Then
                             Dim drFreq() As DataRow
