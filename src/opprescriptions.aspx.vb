@@ -28,7 +28,7 @@ Partial Public Class NS_OPPrescriptions
 
             dtMultipleFreq = New DataTable
 
-            If dtMultipleFreq.Columns.Count = 0 AndAlso dtMultipleFreq.Columns.Count = 0 Then
+            If dtMultipleFreq.Columns.Count = 0 Then
                 dtMultipleFreq.Columns.Add("ItemCode")
                 dtMultipleFreq.Columns.Add("ItemSlno")
                 dtMultipleFreq.Columns.Add("FreqCode", System.Type.GetType("System.String"))
@@ -109,7 +109,7 @@ Partial Public Class NS_OPPrescriptions
             rptItemSelection.DataBind()
 
 
-            If strFreqTime <> "" AndAlso strFreqTime <> "" Then
+            If strFreqTime <> "" Then
 
 
                 RunScript("ShowError('Warning','Set frequency times for " & System.Web.HttpUtility.JavaScriptStringEncode(strFreqTime) & "');", True)
