@@ -64,7 +64,7 @@ Partial Public Class NS_OPPrescriptions
         Dim strFreqTime As String = ""
 
         dtPrescriptions = objIPPrescriptionBLL.LoadOPPrescriptions(Request("Pt_No"), Request("DoCode"))
-        Dim drExisiting() As DataRow
+        Dim drExisting() As DataRow
         Dim c As Integer
         If Not dtPrescriptions Is Nothing AndAlso dtPrescriptions.Rows.Count > 0 Then
             objMultiDosage = objPrescriptionBLL.LoadMultiDosage(dtPrescriptions.Rows(0).Item("opn_key"), "", "N", "")
@@ -83,14 +83,14 @@ Partial Public Class NS_OPPrescriptions
             End If
             For Each drMedicine In dtPrescriptions.Rows
                 If Not IsDBNull(drMedicine.Item("MultipleFreq")) AndAlso drMedicine.Item("MultipleFreq") = "true" Then
-                    drExisiting = dtMultipleFreq.Select("ItemCode='" & drMedicine.Item("ItemCode") & "'")
-                    If drExisiting.Length > 0 Then
-                        For c = 0 To drExisiting.Length - 1
-                            If GetFrequencyTimes(drMedicine.Item("ItemCode"), drExisiting(c).Item("MutiDosage"), drExisiting(c).Item("MutiDosageDesc"), True) = False Then
+                    drExisting = dtMultipleFreq.Select("ItemCode='" & drMedicine.Item("ItemCode") & "'")
+                    If drExisting.Length > 0 Then
+                        For c = 0 To drExisting.Length - 1
+                            If GetFrequencyTimes(drMedicine.Item("ItemCode"), drExisting(c).Item("MutiDosage"), drExisting(c).Item("MutiDosageDesc"), True) = False Then
                                 If strFreqTime <> "" Then
-                                    strFreqTime = strFreqTime & " ," & drExisiting(c).Item("MutiDosageDesc") & ""
+                                    strFreqTime = strFreqTime & " ," & drExisting(c).Item("MutiDosageDesc") & ""
                                 Else
-                                    strFreqTime = drExisiting(c).Item("MutiDosageDesc")
+                                    strFreqTime = drExisting(c).Item("MutiDosageDesc")
                                 End If
                             End If
                         Next
@@ -417,7 +417,7 @@ Partial Public Class NS_OPPrescriptions
                             End If
 
                             If drMultiDosage.Count > 0 Then
-                                Dim strMultiFred As String = "'"
+                                Dim strMultiFreq As String = "'"
 
                                 Dim l As Integer = 0
                                 For Each Dr As DataRow In (drMultiDosage)
@@ -437,16 +437,16 @@ Partial Public Class NS_OPPrescriptions
                                         objMultipleDosage.ExternalMedCode = 0
                                     End If
                                     If l = 0 Then
-                                        strMultiFred = (drMultiDosage(l).Item("MutiDosageDesc").ToString())
+                                        strMultiFreq = (drMultiDosage(l).Item("MutiDosageDesc").ToString())
 
                                     Else
-                                        strMultiFred = strMultiFred & "," & (drMultiDosage(l).Item("MutiDosageDesc").ToString())
+                                        strMultiFreq = strMultiFreq & "," & (drMultiDosage(l).Item("MutiDosageDesc").ToString())
                                     End If
                                     l = l + 1
                                     objPrescMedList.lstMultiDosage.Add(objMultipleDosage)
 
                                 Next
-                                objPrescMedList.MultiDosageFreq = strMultiFred
+                                objPrescMedList.MultiDosageFreq = strMultiFreq
                             End If
                         End If
 
